@@ -50,9 +50,8 @@ Module PhotoMudLoader
             If UBound(pc) >= 0 Then
                 Dim client As New picClient(New System.ServiceModel.NetNamedPipeBinding(),
                       New System.ServiceModel.EndpointAddress("net.pipe://localhost/PhotoMudPicLoad"))
-                Dim Ack As String
                 Try
-                    Ack = client.LoadPic(payLoad)
+                    client.LoadPic(payLoad)
                 Catch ex As Exception
                     ' On failure, wait 3 seconds and call once more. A second failure is ignored,
                     ' and the editor is still brought to the front.
@@ -60,7 +59,7 @@ Module PhotoMudLoader
                     Try
                         client = New picClient(New System.ServiceModel.NetNamedPipeBinding(),
                       New System.ServiceModel.EndpointAddress("net.pipe://localhost/PhotoMudPicLoad"))
-                        Ack = client.LoadPic(payLoad)
+                        client.LoadPic(payLoad)
                     Catch ex2 As Exception
 
                     End Try
@@ -72,7 +71,7 @@ Module PhotoMudLoader
                 If Right(Executable, 1) <> "\" Then Executable += "\"
                 Executable += "photo mud.exe"
                 ' The quotes keep a path with spaces as one argument.
-                Dim p2 As Process = Process.Start(Executable, Chr(34) + payLoad + Chr(34))
+                Process.Start(Executable, ControlChars.Quote + payLoad + ControlChars.Quote)
             End If
         Catch ex As Exception
             MsgBox("Loader Error: " + ex.Message)
