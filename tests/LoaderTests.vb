@@ -50,7 +50,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub Job1_RunningEditorOpensThePicture()
+    Sub RunningEditorOpensThePicture()
         Dim editor = Run(LoaderDir & "photo mud.exe")
         Thread.Sleep(2000)
         Dim picture = Me.Picture("sent.png")
@@ -60,7 +60,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub Job2_StartsTheEditorWithThePicture()
+    Sub StartsTheEditorWithThePicture()
         Dim picture = Me.Picture("my picture.png")
         Assert.True(Loader(picture).WaitForExit(15000))
         Assert.True(Shown(picture))
@@ -68,7 +68,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub Job3_FirstExistingFileIsUsed()
+    Sub FirstExistingFileIsUsed()
         Dim first = Picture("a.png"), second = Picture("b.png")
         Loader(Folder & "/missing.png", first, second).WaitForExit(15000)
         Assert.True(Shown(first))
@@ -76,14 +76,14 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub Job3_NoExistingFileExitsSilently()
+    Sub NoExistingFileExitsSilently()
         Assert.True(Loader(Folder & "/missing.png").WaitForExit(5000))
         Assert.Empty(Editors())
     End Sub
 
     ' The editor's process is there, but it waits for the display held stopped, so its service is not open yet.
     <Fact>
-    Sub Job4_RetriesWhenTheEditorDoesNotAnswerYet()
+    Sub RetriesWhenTheEditorDoesNotAnswerYet()
         Dim display = Process.GetProcessesByName("Xvfb").Single().Id
         Signal("STOP", display)
         Run(LoaderDir & "photo mud.exe")
@@ -97,7 +97,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub Job5_NoEditorBesideTheLoaderShowsTheErrorBox()
+    Sub NoEditorBesideTheLoaderShowsTheErrorBox()
         For Each file In {"PhotoMudLoader.exe", "NetPipe.dll"}
             IO.File.Copy(LoaderDir & file, Path.Combine(Folder, file))
         Next
